@@ -1,0 +1,7 @@
+Module Program
+
+    Sub Main()
+        Application.Run(New Main())
+    End Sub
+
+End Module
