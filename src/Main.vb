@@ -64,34 +64,37 @@ Public Class Main
         Dim ch As Byte
 
         FileOpen(1, Filename, OpenMode.Input)
-        Do While Not EOF(1)
-            CMPLine = LineInput(1)
-            If Mid(CMPLine, 1, 1) = "X" Then 'Wenn Beginn der Bohrlochbehcrigun
-                ReDim Preserve Vias(cix)
-                ch = InStr(CMPLine, "Y")
-                ' Coordinates are integer thousandths of an inch between "X" and "Y", converted to
-                ' mm. For example, X1500 gives 1500 * 2.54 / 1000 = 3.81 mm. Lines not starting
-                ' with "X" are ignored.
-                Vias(cix).x = (CInt(Mid(CMPLine, 2, ch - 2))) * 2.54 / 1000
-                Vias(cix).y = (CInt(Mid(CMPLine, ch + 1))) * 2.54 / 1000
-                ' The first via seeds all four bounds, so values from an earlier file do not carry
-                ' over.
-                If cix = 0 Or Vias(cix).x > ViaMaxX Then
-                    ViaMaxX = Vias(cix).x
+        Try
+            Do While Not EOF(1)
+                CMPLine = LineInput(1)
+                If Mid(CMPLine, 1, 1) = "X" Then 'Wenn Beginn der Bohrlochbehcrigun
+                    ReDim Preserve Vias(cix)
+                    ch = InStr(CMPLine, "Y")
+                    ' Coordinates are integer thousandths of an inch between "X" and "Y", converted to
+                    ' mm. For example, X1500 gives 1500 * 2.54 / 1000 = 3.81 mm. Lines not starting
+                    ' with "X" are ignored.
+                    Vias(cix).x = (CInt(Mid(CMPLine, 2, ch - 2))) * 2.54 / 1000
+                    Vias(cix).y = (CInt(Mid(CMPLine, ch + 1))) * 2.54 / 1000
+                    ' The first via seeds all four bounds, so values from an earlier file do not carry
+                    ' over.
+                    If cix = 0 Or Vias(cix).x > ViaMaxX Then
+                        ViaMaxX = Vias(cix).x
+                    End If
+                    If cix = 0 Or Vias(cix).x < ViaMinX Then
+                        ViaMinX = Vias(cix).x
+                    End If
+                    If cix = 0 Or Vias(cix).y > ViaMaxY Then
+                        ViaMaxY = Vias(cix).y
+                    End If
+                    If cix = 0 Or Vias(cix).y < ViaMinY Then
+                        ViaMinY = Vias(cix).y
+                    End If
+                    cix += 1
                 End If
-                If cix = 0 Or Vias(cix).x < ViaMinX Then
-                    ViaMinX = Vias(cix).x
-                End If
-                If cix = 0 Or Vias(cix).y > ViaMaxY Then
-                    ViaMaxY = Vias(cix).y
-                End If
-                If cix = 0 Or Vias(cix).y < ViaMinY Then
-                    ViaMinY = Vias(cix).y
-                End If
-                cix += 1
-            End If
-        Loop
-        FileClose(1)
+            Loop
+        Finally
+            FileClose(1)
+        End Try
     End Sub
 
     Private Sub ReduceVias(MaxX As Double, MaxY As Double)
