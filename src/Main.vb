@@ -195,9 +195,9 @@ Public Class Main
             cornerdists(i).ViaIx = i
             If Vias(i).x < halfviaw And Vias(i).y < halfvih Then
                 cornerdists(i).dist = Math.Sqrt(Math.Pow(Vias(i).x - ViaMinX, 2) + Math.Pow(Vias(i).y - ViaMinY, 2))
-            ElseIf Vias(i).x < halfviaw And Vias(i).y > halfvih Then
+            ElseIf Vias(i).x < halfviaw And Vias(i).y >= halfvih Then
                 cornerdists(i).dist = Math.Sqrt(Math.Pow(Vias(i).x - ViaMinX, 2) + Math.Pow((ViaMaxY - Vias(i).y), 2))
-            ElseIf Vias(i).x > halfviaw And Vias(i).y > halfvih Then
+            ElseIf Vias(i).x >= halfviaw And Vias(i).y > halfvih Then
                 cornerdists(i).dist = Math.Sqrt(Math.Pow(ViaMaxX - Vias(i).x, 2) + Math.Pow((ViaMaxY - Vias(i).y), 2))
             Else
                 cornerdists(i).dist = Math.Sqrt(Math.Pow(ViaMaxX - Vias(i).x, 2) + Math.Pow(Vias(i).y - ViaMinY, 2))
