@@ -135,6 +135,7 @@ Public Class Main
 
     Private Sub DrawVias()
         Dim pic As Bitmap
+        Dim oldpic As Image
         Dim pn As Pen
         Dim X As Integer    'Pixel-Koordinate
         Dim Y As Integer    'Pixel-Koordinate
@@ -164,7 +165,10 @@ Public Class Main
                 gr.DrawEllipse(pn, X - 2, Y - 2, 5, 5)
             Next
         End Using
+        pn.Dispose()
+        oldpic = G_Img.Image
         G_Img.Image = pic
+        If oldpic IsNot Nothing Then oldpic.Dispose()
     End Sub
 
     Private Sub B_Route_Click(sender As Object, e As EventArgs) Handles B_Route.Click
@@ -400,6 +404,7 @@ Public Class Main
         Dim x As Integer
         Dim y As Integer
         Dim pic As Bitmap
+        Dim oldpic As Image
         Dim pn As Pen
         Dim ppnkt1 As Pen
         Dim ppnkt2 As Pen
@@ -437,7 +442,12 @@ Public Class Main
 
 
         End Using
+        pn.Dispose()
+        ppnkt1.Dispose()
+        ppnkt2.Dispose()
+        oldpic = G_Img.Image
         G_Img.Image = pic
+        If oldpic IsNot Nothing Then oldpic.Dispose()
     End Sub
 
     Private Sub B_FileGen_Click(sender As Object, e As EventArgs) Handles B_FileGen.Click
