@@ -29,7 +29,7 @@ Public Class Main
     Public j2x As Double            'zweite Justierpunkt in CNC-Bezugspunktwertung (Begin als 0/0)
     Public j2y As Double            'zweite Justierpunkt in CNC-Bezugspunktwertung (Begin als 0/0)
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Main_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         B_Route.Enabled = False
         B_FileGen.Enabled = False
     End Sub
