@@ -187,12 +187,12 @@ Public Class Main
     ''' </summary>
     Private Sub GenerateCornerDists()
         Dim vc As Integer = Vias.Count
-        Dim inos As Boolean
+        Dim swapped As Boolean
         Dim temp1 As Double
         Dim temp2 As Integer
 
         ReDim cornerdists(vc - 1)
-        Dim floM As Integer
+        Dim unsortedcount As Integer
         Dim halfviaw As Double = (ViaMaxX - ViaMinX) / 2 + ViaMinX
         Dim halfvih As Double = (ViaMaxY - ViaMinY) / 2 + ViaMinY
         For i = 0 To vc - 1
@@ -208,15 +208,15 @@ Public Class Main
             End If
         Next
         'Sortierung
-        floM = vc
-        ' Bubble sort. After each pass the largest remaining distance sits at the end, so floM
-        ' shrinks by one.
-        inos = True
-        Do While inos
-            inos = False
-            For x = 0 To floM - 2
+        unsortedcount = vc
+        ' Bubble sort. After each pass the largest remaining distance sits at the end, so
+        ' unsortedcount shrinks by one.
+        swapped = True
+        Do While swapped
+            swapped = False
+            For x = 0 To unsortedcount - 2
                 If cornerdists(x).dist > cornerdists(x + 1).dist Then
-                    inos = True
+                    swapped = True
                     temp1 = cornerdists(x).dist
                     temp2 = cornerdists(x).ViaIx
                     cornerdists(x).dist = cornerdists(x + 1).dist
@@ -225,7 +225,7 @@ Public Class Main
                     cornerdists(x + 1).ViaIx = temp2
                 End If
             Next
-            floM -= 1
+            unsortedcount -= 1
         Loop
 
     End Sub
