@@ -454,10 +454,10 @@ Public Class Main
         Dim kcaname As String
         Dim brdname As String
         Dim kcawrite As IO.StreamWriter
-        Dim kcapath As IO.FileStream
+        Dim kcastream As IO.FileStream
         Dim i As Integer
-        Dim tnp As String
-        Dim tnpy As String
+        Dim movx As String
+        Dim movy As String
         Dim brl As String
         Dim drill As String
         'Filename Berechnungen sw fest
@@ -475,8 +475,8 @@ Public Class Main
 
         'Dateien Erstellung
         'Kopfdaten sw fest schreiben
-        kcapath = New IO.FileStream(kcaname, IO.FileMode.Create)
-        kcawrite = New IO.StreamWriter(kcapath)
+        kcastream = New IO.FileStream(kcaname, IO.FileMode.Create)
+        kcawrite = New IO.StreamWriter(kcastream)
         kcawrite.WriteLine("BES:Bohrautomatenfile zu " & brdname)
         kcawrite.WriteLine("MAT:Platine")
         ' F3 uses the current culture's decimal separator. The fixed JZD line is written with a
@@ -496,14 +496,14 @@ Public Class Main
         kcawrite.WriteLine("Lift " & drill)
         ' Moves are written as offsets from ResVias(0), the green-marked start point.
         For i = 1 To ResVias.Count - 1
-            tnp = CNCRoundStr(ResVias(i).x - ResVias(0).x)
-            tnpy = CNCRoundStr(ResVias(i).y - ResVias(0).y)
-            kcawrite.WriteLine("MovA " & tnp & " " & tnpy)
+            movx = CNCRoundStr(ResVias(i).x - ResVias(0).x)
+            movy = CNCRoundStr(ResVias(i).y - ResVias(0).y)
+            kcawrite.WriteLine("MovA " & movx & " " & movy)
             kcawrite.WriteLine(brl)
         Next
         kcawrite.WriteLine("Lift 10")
         kcawrite.Close()
-        kcapath.Close()
+        kcastream.Close()
         MsgBox(".kca-File wurde ins Projektverzeichnis geschrieben. Start- und Justierpunkte (grün und rot) noch auf der Platine markieren, damit diese bei Justieren gefunden werden.")
     End Sub
 
